@@ -399,6 +399,8 @@ EndProcess:
             loEx.Add(ex)
             EmailEngineLogger.Log.Error(ex)
         Finally
+            ' Dispose ends the SMTP session (QUIT), so the next e-mail does not wait on this one.
+            loSmtpClient?.Dispose()
             loSmtpClient = Nothing
         End Try
         EmailEngineLogger.Log.Debug("End function SendMail")
