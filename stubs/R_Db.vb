@@ -45,13 +45,12 @@ Namespace R_BackEnd
         End Function
 
         ''' <summary>
-        ''' Runs an update or delete. piTimeout is the command timeout in seconds, where 0 waits
-        ''' without limit.
+        ''' Runs an update or delete. R_Sender always passes 0 as piOption, which this stand-in
+        ''' does not use.
         ''' </summary>
-        Public Function SqlExecNonQuery(ByVal pcSQL As String, ByVal poCon As DbConnection, ByVal plCloseConnection As Boolean, ByVal piTimeout As Integer) As Integer
+        Public Function SqlExecNonQuery(ByVal pcSQL As String, ByVal poCon As DbConnection, ByVal plCloseConnection As Boolean, ByVal piOption As Integer) As Integer
             Using loCmd As DbCommand = CreateCommand(pcSQL, poCon, {})
                 Try
-                    loCmd.CommandTimeout = piTimeout
                     Return loCmd.ExecuteNonQuery()
                 Finally
                     CloseIf(loCmd.Connection, poCon Is Nothing OrElse plCloseConnection)
