@@ -31,7 +31,7 @@ Public Class R_Sender
             Dim loListEmailDTO As List(Of EmailDTO) = loDb.SqlExecObjectQuery(Of EmailDTO)(lcSQL)
             For Each loEmailDTO As EmailDTO In loListEmailDTO
                 Try
-                    EmailEngineLogger.Log.Info("call R_SendById(" & loEmailDTO.CEMAIL_SUBJECT.Trim() & " id:" & loEmailDTO.CEMAIL_ID.ToString.Trim() & ")")
+                    EmailEngineLogger.Log.Info("call R_SendById(" & loEmailDTO.CEMAIL_SUBJECT?.Trim() & " id:" & loEmailDTO.CEMAIL_ID.ToString.Trim() & ")")
                     Me.R_SendById(loEmailDTO.CEMAIL_ID)
                 Catch ex As Exception
                     EmailEngineLogger.Log.Debug("Start Error, but next record")
@@ -70,10 +70,10 @@ Public Class R_Sender
                 GoTo EndProcess
             End If
 
-            EmailEngineLogger.Log.Debug("Check Valid Date :" & loEmailDTO.CVALID_UNTIL.Trim())
+            EmailEngineLogger.Log.Debug("Check Valid Date :" & loEmailDTO.CVALID_UNTIL?.Trim())
             ' Fixed-width yyyyMMdd strings sort in calendar order, so a string compare acts as a
             ' date compare. An expired row falls through to DeleteEmail and is removed without
-            ' being sent. An empty CVALID_UNTIL means no expiry.
+            ' being sent. An empty or NULL CVALID_UNTIL means no expiry.
             If Not String.IsNullOrWhiteSpace(loEmailDTO.CVALID_UNTIL) AndAlso loEmailDTO.CVALID_UNTIL < Today.ToString("yyyyMMdd") Then
                 ''skip because invalid
             Else
@@ -108,7 +108,7 @@ Public Class R_Sender
                         Case "00"
                             '' Do nothing
                         Case "01"
-                            EmailEngineLogger.Log.Debug("Check Process Date :" & loEmailDTO.CPROCESS_DATE.Trim())
+                            EmailEngineLogger.Log.Debug("Check Process Date :" & loEmailDTO.CPROCESS_DATE?.Trim())
                             If Not String.IsNullOrWhiteSpace(loEmailDTO.CPROCESS_DATE) Then
                                 If loEmailDTO.CPROCESS_DATE.Trim() = Today.ToString("yyyyMMdd") Then
                                     ''Another process is still on it
@@ -125,12 +125,16 @@ Public Class R_Sender
                     EmailEngineLogger.Log.Debug("Set Process Status and Process Date")
                     ' The row is claimed before the config and contents are checked. If any later
                     ' check fails, EndProcess resets CSTATUS to '00' and sets LFLAG_ERROR, so the
-                    ' claim is not left dangling.
-                    lcSQL = "Update GST_EMAIL_OUTBOX Set CSTATUS='01', CPROCESS_DATE='{1}'  where CEMAIL_ID='{0}'"
+                    ' claim is not left dangling. A row that another sender has claimed today since
+                    ' it was read is not claimed again, and is left to that sender.
+                    lcSQL = "Update GST_EMAIL_OUTBOX Set CSTATUS='01', CPROCESS_DATE='{1}'  where CEMAIL_ID='{0}' and not (CSTATUS='01' and CPROCESS_DATE='{1}')"
                     ' Updates and deletes build SQL text with String.Format, so every value must
                     ' pass through EscapeSql. The selects instead pass pcId as a separate argument
                     ' for {0}.
-                    loDb.SqlExecNonQuery(String.Format(lcSQL, EscapeSql(pcId), Today.ToString("yyyyMMdd")), loCon, False, 0)
+                    If loDb.SqlExecNonQuery(String.Format(lcSQL, EscapeSql(pcId), Today.ToString("yyyyMMdd")), loCon, False, 0) = 0 Then
+                        EmailEngineLogger.Log.Debug("Not Send, process by others")
+                        GoTo EndProcess
+                    End If
 
 
                     EmailEngineLogger.Log.Debug("Get Email Config")
@@ -269,6 +273,7 @@ EndProcess:
         Dim loEx As New R_Exception
         EmailEngineLogger.Log.Debug("Start function SendMail")
         Dim loSmtpClient As System.Net.Mail.SmtpClient
+        Dim loMessage As System.Net.Mail.MailMessage = Nothing
         Try
             EmailEngineLogger.Log.Debug("prepare email client")
 
@@ -284,7 +289,7 @@ EndProcess:
             End If
 
             EmailEngineLogger.Log.Debug("prepare email message")
-            Dim loMessage As New System.Net.Mail.MailMessage
+            loMessage = New System.Net.Mail.MailMessage
             loMessage.From = New MailAddress(poEmailDTO.CEMAIL_FROM.Trim())
             loMessage.ReplyToList.Add(poEmailDTO.CEMAIL_FROM.Trim())
             loMessage.Subject = poEmailDTO.CEMAIL_SUBJECT.Trim()
@@ -399,8 +404,10 @@ EndProcess:
             loEx.Add(ex)
             EmailEngineLogger.Log.Error(ex)
         Finally
-            ' Dispose ends the SMTP session (QUIT), so the next e-mail does not wait on this one.
+            ' Dispose ends the SMTP session (QUIT), so the next e-mail does not wait on this one,
+            ' and closes the message's attachment and embedded file streams.
             loSmtpClient?.Dispose()
+            loMessage?.Dispose()
             loSmtpClient = Nothing
         End Try
         EmailEngineLogger.Log.Debug("End function SendMail")

@@ -1,5 +1,5 @@
 -- The outbox that R_Sender reads, in SQL that runs on SQL Server and on SQLite.
--- Text columns that R_Sender trims are NOT NULL. An empty CVALID_UNTIL means no expiry.
+-- Text columns that R_Sender trims are NOT NULL, but CVALID_UNTIL: empty or NULL means no expiry.
 -- CVALID_UNTIL and CPROCESS_DATE are yyyyMMdd text. CSTATUS is '00' (new) or '01' (claimed).
 create table GST_EMAIL_OUTBOX (
     CEMAIL_ID varchar(50) not null primary key,
@@ -15,7 +15,7 @@ create table GST_EMAIL_OUTBOX (
     LFLAG_ACTIVE bit not null default 1,
     LFLAG_ERROR bit not null default 0,
     CSTATUS char(2) not null default '00',
-    CVALID_UNTIL char(8) not null default '',
+    CVALID_UNTIL char(8) default '',
     CPROCESS_DATE char(8) not null default '',
     CERROR_MESSAGE varchar(4000) not null default '',
     DCREATE_DATE datetime not null default current_timestamp

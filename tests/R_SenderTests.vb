@@ -63,6 +63,7 @@ Public Class R_SenderTests
         Dim lcToday As String = Today.ToString("yyyyMMdd")
         Queue("Expired", "CVALID_UNTIL", "20000101")
         Queue("ValidLater", "CVALID_UNTIL", "29991231")
+        Queue("NoExpiry", "CVALID_UNTIL", DBNull.Value)
         Queue("InactiveOld", "LFLAG_ACTIVE", 0, "DCREATE_DATE", "2000-01-01 00:00:00")
         Queue("InactiveToday", "LFLAG_ACTIVE", 0)
         Queue("Flagged", "LFLAG_ERROR", 1)
@@ -72,8 +73,24 @@ Public Class R_SenderTests
 
         Call New R_Sender().R_SendAll()
 
-        Assert.Equal({"ClaimedBefore", "ValidLater"}, Sent().OrderBy(Function(s) s))
+        Assert.Equal({"ClaimedBefore", "NoExpiry", "ValidLater"}, Sent().OrderBy(Function(s) s))
         Assert.Equal({"ClaimedToday", "Flagged", "InactiveToday", "OtherStatus"}, Outbox())
+    End Sub
+
+    <Fact>
+    Public Sub SendById_LeavesARowThatAnotherSenderClaimedAfterItWasRead()
+        Queue("A")
+        Dim loRepository = log4net.LogManager.GetRepository(GetType(EmailEngineLogger).Assembly)
+        log4net.Config.BasicConfigurator.Configure(loRepository, New OnLog With {.Message = "Set Process Status and Process Date",
+            .Action = Sub() Exec("update GST_EMAIL_OUTBOX set CSTATUS='01', CPROCESS_DATE=@p0", Today.ToString("yyyyMMdd"))})
+        Try
+            Call New R_Sender().R_SendById("A")
+        Finally
+            loRepository.ResetConfiguration()
+        End Try
+
+        Assert.Empty(Sent())
+        Assert.Equal({"A"}, Outbox())
     End Sub
 
     <Theory>
@@ -142,6 +159,16 @@ Public Class R_SenderTests
     Private Sub Embed(pcId As String, pcFileId As String)
         Exec("insert into GST_EMAIL_EMBEDDED (CEMAIL_ID, CFILE_ID, OFILE) values (@p0, @p1, @p2)", pcId, pcFileId, New Byte() {4, 5, 6})
     End Sub
+
+    ''' <summary>Runs Action when R_Sender logs Message, as another sender would act at that moment.</summary>
+    Private Class OnLog
+        Inherits log4net.Appender.AppenderSkeleton
+        Public Message As String
+        Public Action As Action
+        Protected Overrides Sub Append(poEvent As log4net.Core.LoggingEvent)
+            If poEvent.RenderedMessage = Message Then Action()
+        End Sub
+    End Class
 
     Private Function Sent() As String()
         Return moReceived.Select(Function(m) m.Headers("Subject")).ToArray()
