@@ -31,7 +31,7 @@ Public Class R_Sender
             Dim loListEmailDTO As List(Of EmailDTO) = loDb.SqlExecObjectQuery(Of EmailDTO)(lcSQL)
             For Each loEmailDTO As EmailDTO In loListEmailDTO
                 Try
-                    EmailEngineLogger.Log.Info("call R_SendById(" & loEmailDTO.CEMAIL_SUBJECT?.Trim() & " id:" & loEmailDTO.CEMAIL_ID.ToString.Trim() & ")")
+                    EmailEngineLogger.Log.Info("call R_SendById(" & loEmailDTO.CEMAIL_SUBJECT?.Trim() & " id:" & loEmailDTO.CEMAIL_ID.Trim() & ")")
                     Me.R_SendById(loEmailDTO.CEMAIL_ID)
                 Catch ex As Exception
                     EmailEngineLogger.Log.Debug("Start Error, but next record")
