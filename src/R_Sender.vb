@@ -330,9 +330,9 @@ EndProcess:
                     lcArrString = poEmailDTO.CEMAIL_CC.Split(",")
                 End If
                 If lcArrString IsNot Nothing Then
-                    For Each lcTo As String In lcArrString
-                        If Not String.IsNullOrWhiteSpace(lcTo) Then
-                            loMessage.CC.Add(lcTo.Trim)
+                    For Each lcCc As String In lcArrString
+                        If Not String.IsNullOrWhiteSpace(lcCc) Then
+                            loMessage.CC.Add(lcCc.Trim)
                         End If
                     Next
                 Else
@@ -349,9 +349,9 @@ EndProcess:
                     lcArrString = poEmailDTO.CEMAIL_BCC.Split(",")
                 End If
                 If lcArrString IsNot Nothing Then
-                    For Each lcTo As String In lcArrString
-                        If Not String.IsNullOrWhiteSpace(lcTo) Then
-                            loMessage.Bcc.Add(lcTo.Trim)
+                    For Each lcBcc As String In lcArrString
+                        If Not String.IsNullOrWhiteSpace(lcBcc) Then
+                            loMessage.Bcc.Add(lcBcc.Trim)
                         End If
                     Next
                 Else
